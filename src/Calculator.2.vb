@@ -271,9 +271,8 @@ Partial Public Class Calculator
             Dim isVkoDeterm As Boolean = False
 
             For Each code As String In pVkoList
-                ' With both VKO bounds equal to CtVKO, Mid cannot occur. This is therefore true
-                ' whenever any internal-control Ct is determined.
-                If ((CtState.High Or CtState.Low) And stateMapLocal(code)) <> 0 Then
+                ' True when an internal control failed: it has no Ct, or a Ct above CtVKO.
+                If ((CtState.High Or CtState.NotDetermined) And stateMapLocal(code)) <> 0 Then
                     isVkoDeterm = True
                     Exit For
                 End If

@@ -79,4 +79,24 @@ Public Class CalculatorTests
         AssertRes1(Calculate(kplus:={30.5, 25}).Reagents.Kplus(0), Calculator.Res1AvailableValues.Error_Failure, True, "(HPV1-)", "(HPV2-)")
         AssertRes1(Calculate(kplus:={None, 25}).Reagents.Kplus(0), Calculator.Res1AvailableValues.Error_Failure, True, "(HPV1-)", "(HPV2-)")
     End Sub
+
+    <Fact>
+    Public Sub SampleTargetIsJudgedByCtHPVMinAndMax()
+        Dim res = Calculate(samples:={New Double() {33, 25}, New Double() {35, 25}, New Double() {35.5, 25}, New Double() {None, 25}})
+        AssertRes1(res.Samples(0), Calculator.Res1AvailableValues.Positive, False)
+        AssertRes1(res.Samples(1), Calculator.Res1AvailableValues.Controversial, True, "Repeat", "Повторить")
+        AssertRes1(res.Samples(2), Calculator.Res1AvailableValues.Negative, False)
+        AssertRes1(res.Samples(3), Calculator.Res1AvailableValues.Negative, False)
+        Assert.Equal(35, res.Samples(1).AdditionalResults.Mixes.Mix1.Channels.Green.Ct)
+        Assert.Equal(25, res.Samples(1).AdditionalResults.Mixes.Mix1.Channels.Yellow.Ct)
+    End Sub
+
+    <Fact>
+    Public Sub FailedInternalControlMakesSampleInvalidUnlessTargetIsPositive()
+        Dim res = Calculate(samples:={New Double() {None, None}, New Double() {None, 31}, New Double() {34, None}, New Double() {30, None}})
+        AssertRes1(res.Samples(0), Calculator.Res1AvailableValues.Invalid, True, "IC failed", "ВК не прошел")
+        AssertRes1(res.Samples(1), Calculator.Res1AvailableValues.Invalid, True, "IC failed", "ВК не прошел")
+        AssertRes1(res.Samples(2), Calculator.Res1AvailableValues.Invalid, True, "IC failed", "ВК не прошел")
+        AssertRes1(res.Samples(3), Calculator.Res1AvailableValues.Positive, False)
+    End Sub
 End Class
