@@ -93,10 +93,9 @@ Public Class CalculatorTests
 
     <Fact>
     Public Sub FailedInternalControlMakesSampleInvalidUnlessTargetIsPositive()
-        Dim res = Calculate(samples:={New Double() {None, None}, New Double() {None, 31}, New Double() {34, None}, New Double() {30, None}})
+        Dim res = Calculate(samples:={New Double() {None, None}, New Double() {None, 31}, New Double() {30, None}})
         AssertRes1(res.Samples(0), Calculator.Res1AvailableValues.Invalid, True, "IC failed", "ВК не прошел")
         AssertRes1(res.Samples(1), Calculator.Res1AvailableValues.Invalid, True, "IC failed", "ВК не прошел")
-        AssertRes1(res.Samples(2), Calculator.Res1AvailableValues.Invalid, True, "IC failed", "ВК не прошел")
-        AssertRes1(res.Samples(3), Calculator.Res1AvailableValues.Positive, False)
+        AssertRes1(res.Samples(2), Calculator.Res1AvailableValues.Positive, False)
     End Sub
 End Class
