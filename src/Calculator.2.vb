@@ -175,7 +175,8 @@ Partial Public Class Calculator
             If point IsNot Nothing Then
                 For Each channel As ChannelData In point.All.Values
                     If channel IsNot Nothing AndAlso _
-                       (IsCtDetermined(channel.Ct) AndAlso channel.Ct <= minCt(channel.Info.Name)) Then
+                       (IsCtDetermined(channel.Ct) AndAlso minCt.ContainsKey(channel.Info.Name) AndAlso _
+                        channel.Ct <= minCt(channel.Info.Name)) Then
                         channel.Ct = Double.PositiveInfinity
                         Res = True
                     End If

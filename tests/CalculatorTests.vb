@@ -2,13 +2,13 @@
 Public Class CalculatorTests
     Private Const None As Double = Double.NaN
 
-    Private Shared Function NewSerie() As Calculator.SerieData
+    Private Shared Function NewSerie(minCtParam As String) As Calculator.SerieData
         Return New Calculator.SerieData With {
             .CtVKO = 30, .CtHPVMin = 33, .CtHPVMax = 35, .CtKplus = 30, .FailurePos = "+", .FailureNeg = "-",
             .NoDataErrorMessageEng = "No data", .NoDataErrorMessageRus = "Нет данных",
             .SampleVKOCommentEng = "IC failed", .SampleVKOCommentRus = "ВК не прошел",
             .SampleReorderCommentEng = "Repeat", .SampleReorderCommentRus = "Повторить",
-            .MinCtParam = "Green=15;Yellow=15", .ResultMap = "Mix1_Green=Res1;Mix1_Yellow=IC1", .TestGroups = "Mix1"}
+            .MinCtParam = minCtParam, .ResultMap = "Mix1_Green=Res1;Mix1_Yellow=IC1", .TestGroups = "Mix1"}
     End Function
 
     ' Mix1 with the target Green (bindings HPV1/HPV2) and the internal control Yellow (IC1/IC2).
@@ -23,7 +23,8 @@ Public Class CalculatorTests
 
     ' Each control or sample is its (green, yellow) pair of Ct.
     Private Shared Function Calculate(Optional kminus As Double() = Nothing, Optional bminus As Double() = Nothing,
-                                      Optional kplus As Double() = Nothing, Optional samples As Double()() = Nothing) As Calculator.EndResultsData
+                                      Optional kplus As Double() = Nothing, Optional samples As Double()() = Nothing,
+                                      Optional minCtParam As String = "Green=15;Yellow=15") As Calculator.EndResultsData
         Dim control = Function(ct As Double()) If(ct Is Nothing, Nothing, {New Calculator.MeasureData(Mixes(ct(0), ct(1)))})
         Dim run As New Calculator.RunResultsData()
         run.Reagents.Kminus = control(kminus)
@@ -33,7 +34,7 @@ Public Class CalculatorTests
             run.Samples = samples.Select(Function(ct) New Calculator.SampleMeasureData(Mixes(ct(0), ct(1)))).ToArray()
         End If
         Dim calc As ICalculator = New Calculator()
-        Return calc.ExecuteCalculate(NewSerie(), run, run, run)
+        Return calc.ExecuteCalculate(NewSerie(minCtParam), run, run, run)
     End Function
 
     Private Shared Sub AssertRes1(result As Calculator.EndResultData, expected As Calculator.Res1AvailableValues,
@@ -54,10 +55,11 @@ Public Class CalculatorTests
     End Sub
 
     <Theory>
-    <InlineData(15, E_RunStatus.NoData)>
-    <InlineData(15.5, E_RunStatus.OK)>
-    Public Sub CtAtOrBelowMinCtIsDropped(ct As Double, expected As E_RunStatus)
-        Dim res = Calculate(samples:={New Double() {None, ct}})
+    <InlineData(15, "Green=15;Yellow=15", E_RunStatus.NoData)>
+    <InlineData(15.5, "Green=15;Yellow=15", E_RunStatus.OK)>
+    <InlineData(15, "Green=15", E_RunStatus.OK)>
+    Public Sub CtAtOrBelowMinCtIsDropped(ct As Double, minCtParam As String, expected As E_RunStatus)
+        Dim res = Calculate(samples:={New Double() {None, ct}}, minCtParam:=minCtParam)
         Assert.Equal(expected, res.RunStatus)
     End Sub
 
