@@ -82,26 +82,26 @@ Partial Public Class Calculator
     Private Sub ExecuteCalculateInit(ByVal SerieValues As SerieData)
         resultMap = New Dictionary(Of String, String)
 
-        Dim aTmp1() As String
+        Dim parts() As String
         ' Expects "label=FieldName;...". Each entry needs an "=", and a duplicate label throws
         ' from Add.
-        For Each itm As String In SerieValues.ResultMap.Split(CChar(";"))
-            aTmp1 = itm.Split(CChar("="))
-            resultMap.Add(aTmp1(0).Trim, aTmp1(1).Trim)
+        For Each entry As String In SerieValues.ResultMap.Split(CChar(";"))
+            parts = entry.Split(CChar("="))
+            resultMap.Add(parts(0).Trim, parts(1).Trim)
         Next
 
-        Dim aTmp3() As String
+        Dim mixNames() As String
         ' Expects groups split by ";" and mix names by ",", for example "Mix1,Mix2;Mix3". Each
         ' group is evaluated as one unit.
-        aTmp1 = SerieValues.TestGroups.Split(CChar(";"))
-        testGroups = New List(Of String())(aTmp1.Length)
+        parts = SerieValues.TestGroups.Split(CChar(";"))
+        testGroups = New List(Of String())(parts.Length)
 
-        For Each itm As String In aTmp1
-            aTmp3 = itm.Split(CChar(","))
-            For Index As Integer = 0 To aTmp3.Length - 1
-                aTmp3(Index) = aTmp3(Index).Trim
+        For Each group As String In parts
+            mixNames = group.Split(CChar(","))
+            For Index As Integer = 0 To mixNames.Length - 1
+                mixNames(Index) = mixNames(Index).Trim
             Next
-            testGroups.Add(aTmp3)
+            testGroups.Add(mixNames)
         Next
 
     End Sub
@@ -193,15 +193,15 @@ Partial Public Class Calculator
 
         Dim minCt As New Dictionary(Of String, Double)
         Dim minCtParams As String() = SerieValues.MinCtParam.Split(CChar(";"))
-        Dim aTmp As String()
-        For Each strTmp As String In minCtParams
-            aTmp = strTmp.Split(CChar("="))
+        Dim parts As String()
+        For Each entry As String In minCtParams
+            parts = entry.Split(CChar("="))
             ' Entries without exactly one "=", or with an empty side, are skipped. Double.Parse
             ' uses the current culture and throws on text that is not a number, and a repeated
             ' name throws from Add.
-            If 2 = aTmp.Length Then
-                Dim name As String = aTmp(0).Trim()
-                Dim val As String = aTmp(1).Trim()
+            If 2 = parts.Length Then
+                Dim name As String = parts(0).Trim()
+                Dim val As String = parts(1).Trim()
                 If 0 < name.Length AndAlso 0 < val.Length Then
                     minCt.Add(name, Double.Parse(val))
                 End If
@@ -240,12 +240,12 @@ Partial Public Class Calculator
 
         Dim grIdx As Integer = 0
         While grIdx < testGroups.Count
-            Dim itm As String() = testGroups(grIdx)
+            Dim group As String() = testGroups(grIdx)
             grIdx += 1
             Dim stateMapLocal As New Dictionary(Of String, CtState)
             Dim pList As New LinkedList(Of String)
             Dim pVkoList As New LinkedList(Of String)
-            For Each mixName As String In itm
+            For Each mixName As String In group
                 ' The indexer throws if the mix key is absent. A mix stored as Nothing ends the
                 ' whole group through Continue While, leaving that group's results unset.
                 Dim point As PointData = smpl.All(mixName)
@@ -269,12 +269,12 @@ Partial Public Class Calculator
                 Next
             Next
 
-            Dim isVkoDeterm As Boolean = False
+            Dim isVkoFailed As Boolean = False
 
             For Each code As String In pVkoList
                 ' True when an internal control failed: it has no Ct, or a Ct above CtVKO.
                 If ((CtState.High Or CtState.NotDetermined) And stateMapLocal(code)) <> 0 Then
-                    isVkoDeterm = True
+                    isVkoFailed = True
                     Exit For
                 End If
             Next
@@ -288,7 +288,7 @@ Partial Public Class Calculator
 
             ' Overwrites the per-channel results just set, marking every target in the group
             ' Invalid.
-            If isVkoDeterm AndAlso (Not isPDeterm) Then
+            If isVkoFailed AndAlso (Not isPDeterm) Then
                 For Each code As String In pList
                     SetTestResult(GetTestResult(resultData, code), CommonResultValues.Invalid, True, SerieValues.SampleVKOCommentEng, SerieValues.SampleVKOCommentRus)
                 Next
@@ -341,7 +341,7 @@ Partial Public Class Calculator
         Return res
     End Function
 
-    Private Shared Sub Append2(ByRef errComment As Text.StringBuilder, ByVal channelBinding As String, ByVal sign As String)
+    Private Shared Sub AppendChannel(ByRef errComment As Text.StringBuilder, ByVal channelBinding As String, ByVal sign As String)
         If errComment.Length > 0 Then
             errComment.Append(", ")
         End If
@@ -428,13 +428,13 @@ Partial Public Class Calculator
                         If 0 = (state.validCt And GetCtState(channel.Ct, state.ctMin, state.ctMax)) Then
                             If (channel.Info.IsVko) Then
                                 failedVko = True
-                                Append2(errComment1, channel.Info.ChannelBinding1, vkoSign)
-                                Append2(errComment2, channel.Info.ChannelBinding2, vkoSign)
+                                AppendChannel(errComment1, channel.Info.ChannelBinding1, vkoSign)
+                                AppendChannel(errComment2, channel.Info.ChannelBinding2, vkoSign)
                             Else
                                 failed = True
 
-                                Append2(errComment1, channel.Info.ChannelBinding1, specSign)
-                                Append2(errComment2, channel.Info.ChannelBinding2, specSign)
+                                AppendChannel(errComment1, channel.Info.ChannelBinding1, specSign)
+                                AppendChannel(errComment2, channel.Info.ChannelBinding2, specSign)
                             End If
                         End If
                     Next
