@@ -233,7 +233,7 @@ Partial Public Class Calculator
         Return res
     End Function
 
-#Region "OldRegion"
+#Region "Sample and control processing"
     Private Shared Function ProcessSample(ByVal smpl As SampleMeasureData, ByVal stateMap As Dictionary(Of String, ChannelCheckParam), _
     ByVal SerieValues As SerieData) As EndResultData
         Dim resultData As New EndResultData()

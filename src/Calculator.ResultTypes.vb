@@ -12,7 +12,7 @@ Partial Public Class Calculator
     '#Region "Primary Calculation types"
 
 
-    '#Region "Result primary_calc_data of Calculation Run types"
+    '#Region "Result data of Calculation Run types"
 
     Partial Public Class SampleChannelsForMixAdditionalResultData
         Public Orange As New SampleChannelForMixAdditionalResultData()
@@ -111,7 +111,7 @@ Partial Public Class Calculator
     End Class
 
 
-    '#End Region ' Result primary_calc_data of Calculation Run types
+    '#End Region ' Result data of Calculation Run types
 
 
     '#Region "Enums"
