@@ -118,9 +118,7 @@ Partial Public Class Calculator
             Return False
         End If
 
-        For Each _
-            measure As MeasureData In _
-                repeatsMeasureData
+        For Each measure As MeasureData In repeatsMeasureData
             If HasCt(measure) Then
                 Return True
             End If
